@@ -67,15 +67,18 @@ Public Class FastGraphics
 
 #Region "Set-Pixel"
     Public Sub SetPixel(ByVal x As Integer, ByVal y As Integer, ByVal cl As Color)
-        ' 24bpp uses three bytes per pixel. For example, x = 2, y = 1 and Width = 10 give (10 + 2)
-        ' * 3 = 36.
-        Marshal.WriteInt32(p, ((y * bmpdata.Width + x) * 3), cl.ToArgb)
+        ' 24bpp uses three bytes per pixel, stored B, G, R, and each row starts Stride bytes after the
+        ' last. For example, x = 2, y = 1 and Stride = 32 give 32 + 2 * 3 = 38.
+        Dim i As Integer = y * bmpdata.Stride + x * 3
+        Marshal.WriteByte(p, i, cl.B)
+        Marshal.WriteByte(p, i + 1, cl.G)
+        Marshal.WriteByte(p, i + 2, cl.R)
     End Sub
 #End Region
 
 #Region "Find-Pixel"
     Public Function GetPixel(ByVal x As Integer, ByVal y As Integer) As Color
-        Return Color.FromArgb(Marshal.ReadInt32(p, ((y * bmpdata.Width + x) * 3)))
+        Return Color.FromArgb(255, Color.FromArgb(Marshal.ReadInt32(p, y * bmpdata.Stride + x * 3)))
     End Function
 
     Public Function FindPixel(ByVal cl As Color, Optional ByVal varianz As Byte = Byte.MinValue) As Point()
@@ -87,21 +90,19 @@ Public Class FastGraphics
         Dim x As Integer
         Dim y As Integer
 
-        For i = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y = 0 To bmp1.Height - 1
+        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
             ' Each bound is clamped to 0..255 before CByte, because CByte throws an
             ' OverflowException outside that range.
-            If c.R >= If((cl.R - varianz) >= 0, CByte(cl.R - varianz), 0) And c.R <= If((cl.R + varianz) <= 255, CByte(cl.R + varianz), 255) And c.G >= If((cl.G - varianz) >= 0, CByte(cl.G - varianz), 0) And c.G <= If((cl.G + varianz) <= 255, CByte(cl.G + varianz), 255) And c.B >= If((cl.B - varianz) >= 0, CByte(cl.B - varianz), 0) And c.B <= If(CByte(cl.B + varianz) <= 255, CByte(cl.B + varianz), 255) Then
-                ' "/" is floating division, and assigning the result to an Integer rounds to the
-                ' nearest value. For example, i = 36 and Width = 10 give 1.2, so y = 1.
-                y = i / bmpdata.Width / 3
-                ' Continuing the example, 36 / 3 - 1 * 10 gives x = 2.
-                x = (CDbl(i) / CDbl(3) - y * bmpdata.Width)
+            If c.R >= If((cl.R - CInt(varianz)) >= 0, CByte(cl.R - CInt(varianz)), 0) And c.R <= If((cl.R + CInt(varianz)) <= 255, CByte(cl.R + CInt(varianz)), 255) And c.G >= If((cl.G - CInt(varianz)) >= 0, CByte(cl.G - CInt(varianz)), 0) And c.G <= If((cl.G + CInt(varianz)) <= 255, CByte(cl.G + CInt(varianz)), 255) And c.B >= If((cl.B - CInt(varianz)) >= 0, CByte(cl.B - CInt(varianz)), 0) And c.B <= If((cl.B + CInt(varianz)) <= 255, CByte(cl.B + CInt(varianz)), 255) Then
+                x = (i - y * bmpdata.Stride) \ 3
                 lst.Add(New Point(x, y))
             End If
 
+        Next
         Next
 
         Return lst.ToArray
@@ -124,16 +125,17 @@ Public Class FastGraphics
         Dim x As Integer
         Dim y As Integer
 
-        For i = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y = 0 To bmp1.Height - 1
+        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= If((r - varianz) >= 0, CByte(r - varianz), 0) And c.R <= If((r + varianz) <= 255, CByte(r + varianz), 255) And c.G >= If((g - varianz) >= 0, CByte(g - varianz), 0) And c.G <= If((g + varianz) <= 255, CByte(g + varianz), 255) And c.B >= If((b - varianz) >= 0, CByte(b - varianz), 0) And c.B <= If((b + varianz) <= 255, CByte(b + varianz), 255) Then
-                y = i / bmpdata.Width / 3
-                x = (CDbl(i) / CDbl(3) - y * bmpdata.Width)
+            If c.R >= If((r - CInt(varianz)) >= 0, CByte(r - CInt(varianz)), 0) And c.R <= If((r + CInt(varianz)) <= 255, CByte(r + CInt(varianz)), 255) And c.G >= If((g - CInt(varianz)) >= 0, CByte(g - CInt(varianz)), 0) And c.G <= If((g + CInt(varianz)) <= 255, CByte(g + CInt(varianz)), 255) And c.B >= If((b - CInt(varianz)) >= 0, CByte(b - CInt(varianz)), 0) And c.B <= If((b + CInt(varianz)) <= 255, CByte(b + CInt(varianz)), 255) Then
+                x = (i - y * bmpdata.Stride) \ 3
                 lst.Add(New Point(x, y))
             End If
 
+        Next
         Next
 
         Return lst.ToArray
@@ -152,15 +154,17 @@ Public Class FastGraphics
     Public Sub FindAndSetPixel(ByVal cl As Color, ByVal newcolor As Color, Optional ByVal varianz As Byte = Byte.MinValue)
         Dim c As Color
 
-        For i As Integer = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y As Integer = 0 To bmp1.Height - 1
+        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= CByte(cl.R - varianz) And c.R <= CByte(cl.R + varianz) And _
-                c.G >= CByte(cl.G - varianz) And c.G <= CByte(cl.G + varianz) And _
-                c.B >= CByte(cl.B - varianz) And c.B <= CByte(cl.B + varianz) Then
+            If c.R >= cl.R - CInt(varianz) And c.R <= cl.R + CInt(varianz) And _
+                c.G >= cl.G - CInt(varianz) And c.G <= cl.G + CInt(varianz) And _
+                c.B >= cl.B - CInt(varianz) And c.B <= cl.B + CInt(varianz) Then
 
-                Marshal.WriteInt32(p, i, newcolor.ToArgb)
+                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
             End If
+        Next
         Next
     End Sub
 
@@ -176,15 +180,17 @@ Public Class FastGraphics
     Public Sub FindAndSetPixel(ByVal r As Byte, ByVal g As Byte, ByVal b As Byte, ByVal newcolor As Color, Optional ByVal varianz As Byte = Byte.MinValue)
         Dim c As Color
 
-        For i As Integer = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y As Integer = 0 To bmp1.Height - 1
+        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= CByte(r - varianz) And c.R <= CByte(r + varianz) And _
-                    c.G >= CByte(g - varianz) And c.G <= CByte(g + varianz) And _
-                    c.B >= CByte(b - varianz) And c.B <= CByte(b + varianz) Then
+            If c.R >= r - CInt(varianz) And c.R <= r + CInt(varianz) And _
+                    c.G >= g - CInt(varianz) And c.G <= g + CInt(varianz) And _
+                    c.B >= b - CInt(varianz) And c.B <= b + CInt(varianz) Then
 
-                Marshal.WriteInt32(p, i, newcolor.ToArgb)
+                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
             End If
+        Next
         Next
     End Sub
 #End Region
@@ -203,18 +209,19 @@ Public Class FastGraphics
         Dim x As Integer
         Dim y As Integer
 
-        For i = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y = 0 To bmp1.Height - 1
+        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
             ' The bounds are Integer here, so no conversion can overflow. Clamping only keeps them
             ' in 0..255.
             If c.R >= If((cl.R - varianz) < 0, 0, cl.R - varianz) And c.R <= If((cl.R + varianz) > 255, 255, cl.R + varianz) And c.G >= If((cl.G - varianz) < 0, 0, cl.G - varianz) And c.G <= If((cl.G + varianz) > 255, 255, cl.G + varianz) And c.B >= If((cl.B - varianz) < 0, 0, cl.B - varianz) And c.B <= If((cl.B + varianz) > 255, 255, cl.B + varianz) Then
-                y = i / bmpdata.Width / 3
-                x = (CDbl(i) / CDbl(3) - y * bmpdata.Width)
+                x = (i - y * bmpdata.Stride) \ 3
                 lst.Add(New Point(x, y))
             End If
 
+        Next
         Next
 
         Return lst.ToArray
@@ -231,16 +238,17 @@ Public Class FastGraphics
         Dim x As Integer
         Dim y As Integer
 
-        For i = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y = 0 To bmp1.Height - 1
+        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
             If c.R >= If((r - varianz) < 0, 0, r - varianz) And c.R <= If((r + varianz) > 255, 255, r + varianz) And c.G >= If((g - varianz) < 0, 0, g - varianz) And c.G <= If((g + varianz) > 255, 255, g + varianz) And c.B >= If((b - varianz) < 0, 0, b - varianz) And c.B <= If((b + varianz) > 255, 255, b + varianz) Then
-                y = i / bmpdata.Width / 3
-                x = (CDbl(i) / CDbl(3) - y * bmpdata.Width)
+                x = (i - y * bmpdata.Stride) \ 3
                 lst.Add(New Point(x, y))
             End If
 
+        Next
         Next
 
         Return lst.ToArray
@@ -252,7 +260,8 @@ Public Class FastGraphics
         Dim varianz As Integer = varianzprozent * 2.55
         Dim c As Color
 
-        For i As Integer = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y As Integer = 0 To bmp1.Height - 1
+        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
             ' The bounds are not clamped. A negative lower bound or an upper bound above 255 only
@@ -261,8 +270,9 @@ Public Class FastGraphics
                 c.G >= cl.G - varianz And c.G <= cl.G + varianz And _
                 c.B >= cl.B - varianz And c.B <= cl.B + varianz Then
 
-                Marshal.WriteInt32(p, i, newcolor.ToArgb)
+                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
             End If
+        Next
         Next
     End Sub
 
@@ -270,7 +280,8 @@ Public Class FastGraphics
         Dim varianz As Integer = varianzprozent * 2.55
         Dim c As Color
 
-        For i As Integer = 0 To bmp1.Width * bmp1.Height - 1 Step 3
+        For y As Integer = 0 To bmp1.Height - 1
+        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
             c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
             ' Byte minus Integer is computed as Integer, so r - varianz can go negative without an
@@ -279,8 +290,9 @@ Public Class FastGraphics
                 c.G >= g - varianz And c.G <= g + varianz And _
                 c.B >= b - varianz And c.B <= b + varianz Then
 
-                Marshal.WriteInt32(p, i, newcolor.ToArgb)
+                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
             End If
+        Next
         Next
     End Sub
 #End Region
