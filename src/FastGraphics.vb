@@ -91,18 +91,18 @@ Public Class FastGraphics
         Dim y As Integer
 
         For y = 0 To bmp1.Height - 1
-        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+            For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            ' Each bound is clamped to 0..255 before CByte, because CByte throws an
-            ' OverflowException outside that range.
-            If c.R >= If((cl.R - CInt(varianz)) >= 0, CByte(cl.R - CInt(varianz)), 0) And c.R <= If((cl.R + CInt(varianz)) <= 255, CByte(cl.R + CInt(varianz)), 255) And c.G >= If((cl.G - CInt(varianz)) >= 0, CByte(cl.G - CInt(varianz)), 0) And c.G <= If((cl.G + CInt(varianz)) <= 255, CByte(cl.G + CInt(varianz)), 255) And c.B >= If((cl.B - CInt(varianz)) >= 0, CByte(cl.B - CInt(varianz)), 0) And c.B <= If((cl.B + CInt(varianz)) <= 255, CByte(cl.B + CInt(varianz)), 255) Then
-                x = (i - y * bmpdata.Stride) \ 3
-                lst.Add(New Point(x, y))
-            End If
+                ' Each bound is clamped to 0..255 before CByte, because CByte throws an
+                ' OverflowException outside that range.
+                If c.R >= If((cl.R - CInt(varianz)) >= 0, CByte(cl.R - CInt(varianz)), 0) And c.R <= If((cl.R + CInt(varianz)) <= 255, CByte(cl.R + CInt(varianz)), 255) And c.G >= If((cl.G - CInt(varianz)) >= 0, CByte(cl.G - CInt(varianz)), 0) And c.G <= If((cl.G + CInt(varianz)) <= 255, CByte(cl.G + CInt(varianz)), 255) And c.B >= If((cl.B - CInt(varianz)) >= 0, CByte(cl.B - CInt(varianz)), 0) And c.B <= If((cl.B + CInt(varianz)) <= 255, CByte(cl.B + CInt(varianz)), 255) Then
+                    x = (i - y * bmpdata.Stride) \ 3
+                    lst.Add(New Point(x, y))
+                End If
 
-        Next
+            Next
         Next
 
         Return lst.ToArray
@@ -126,16 +126,16 @@ Public Class FastGraphics
         Dim y As Integer
 
         For y = 0 To bmp1.Height - 1
-        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+            For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= If((r - CInt(varianz)) >= 0, CByte(r - CInt(varianz)), 0) And c.R <= If((r + CInt(varianz)) <= 255, CByte(r + CInt(varianz)), 255) And c.G >= If((g - CInt(varianz)) >= 0, CByte(g - CInt(varianz)), 0) And c.G <= If((g + CInt(varianz)) <= 255, CByte(g + CInt(varianz)), 255) And c.B >= If((b - CInt(varianz)) >= 0, CByte(b - CInt(varianz)), 0) And c.B <= If((b + CInt(varianz)) <= 255, CByte(b + CInt(varianz)), 255) Then
-                x = (i - y * bmpdata.Stride) \ 3
-                lst.Add(New Point(x, y))
-            End If
+                If c.R >= If((r - CInt(varianz)) >= 0, CByte(r - CInt(varianz)), 0) And c.R <= If((r + CInt(varianz)) <= 255, CByte(r + CInt(varianz)), 255) And c.G >= If((g - CInt(varianz)) >= 0, CByte(g - CInt(varianz)), 0) And c.G <= If((g + CInt(varianz)) <= 255, CByte(g + CInt(varianz)), 255) And c.B >= If((b - CInt(varianz)) >= 0, CByte(b - CInt(varianz)), 0) And c.B <= If((b + CInt(varianz)) <= 255, CByte(b + CInt(varianz)), 255) Then
+                    x = (i - y * bmpdata.Stride) \ 3
+                    lst.Add(New Point(x, y))
+                End If
 
-        Next
+            Next
         Next
 
         Return lst.ToArray
@@ -155,16 +155,16 @@ Public Class FastGraphics
         Dim c As Color
 
         For y As Integer = 0 To bmp1.Height - 1
-        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+            For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= cl.R - CInt(varianz) And c.R <= cl.R + CInt(varianz) And _
-                c.G >= cl.G - CInt(varianz) And c.G <= cl.G + CInt(varianz) And _
-                c.B >= cl.B - CInt(varianz) And c.B <= cl.B + CInt(varianz) Then
+                If c.R >= cl.R - CInt(varianz) And c.R <= cl.R + CInt(varianz) And _
+                    c.G >= cl.G - CInt(varianz) And c.G <= cl.G + CInt(varianz) And _
+                    c.B >= cl.B - CInt(varianz) And c.B <= cl.B + CInt(varianz) Then
 
-                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
-            End If
-        Next
+                    SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
+                End If
+            Next
         Next
     End Sub
 
@@ -181,16 +181,16 @@ Public Class FastGraphics
         Dim c As Color
 
         For y As Integer = 0 To bmp1.Height - 1
-        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+            For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= r - CInt(varianz) And c.R <= r + CInt(varianz) And _
-                    c.G >= g - CInt(varianz) And c.G <= g + CInt(varianz) And _
-                    c.B >= b - CInt(varianz) And c.B <= b + CInt(varianz) Then
+                If c.R >= r - CInt(varianz) And c.R <= r + CInt(varianz) And _
+                        c.G >= g - CInt(varianz) And c.G <= g + CInt(varianz) And _
+                        c.B >= b - CInt(varianz) And c.B <= b + CInt(varianz) Then
 
-                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
-            End If
-        Next
+                    SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
+                End If
+            Next
         Next
     End Sub
 #End Region
@@ -210,18 +210,18 @@ Public Class FastGraphics
         Dim y As Integer
 
         For y = 0 To bmp1.Height - 1
-        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+            For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            ' The bounds are Integer here, so no conversion can overflow. Clamping only keeps them
-            ' in 0..255.
-            If c.R >= If((cl.R - varianz) < 0, 0, cl.R - varianz) And c.R <= If((cl.R + varianz) > 255, 255, cl.R + varianz) And c.G >= If((cl.G - varianz) < 0, 0, cl.G - varianz) And c.G <= If((cl.G + varianz) > 255, 255, cl.G + varianz) And c.B >= If((cl.B - varianz) < 0, 0, cl.B - varianz) And c.B <= If((cl.B + varianz) > 255, 255, cl.B + varianz) Then
-                x = (i - y * bmpdata.Stride) \ 3
-                lst.Add(New Point(x, y))
-            End If
+                ' The bounds are Integer here, so no conversion can overflow. Clamping only keeps them
+                ' in 0..255.
+                If c.R >= If((cl.R - varianz) < 0, 0, cl.R - varianz) And c.R <= If((cl.R + varianz) > 255, 255, cl.R + varianz) And c.G >= If((cl.G - varianz) < 0, 0, cl.G - varianz) And c.G <= If((cl.G + varianz) > 255, 255, cl.G + varianz) And c.B >= If((cl.B - varianz) < 0, 0, cl.B - varianz) And c.B <= If((cl.B + varianz) > 255, 255, cl.B + varianz) Then
+                    x = (i - y * bmpdata.Stride) \ 3
+                    lst.Add(New Point(x, y))
+                End If
 
-        Next
+            Next
         Next
 
         Return lst.ToArray
@@ -239,16 +239,16 @@ Public Class FastGraphics
         Dim y As Integer
 
         For y = 0 To bmp1.Height - 1
-        For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+            For i = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
 
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            If c.R >= If((r - varianz) < 0, 0, r - varianz) And c.R <= If((r + varianz) > 255, 255, r + varianz) And c.G >= If((g - varianz) < 0, 0, g - varianz) And c.G <= If((g + varianz) > 255, 255, g + varianz) And c.B >= If((b - varianz) < 0, 0, b - varianz) And c.B <= If((b + varianz) > 255, 255, b + varianz) Then
-                x = (i - y * bmpdata.Stride) \ 3
-                lst.Add(New Point(x, y))
-            End If
+                If c.R >= If((r - varianz) < 0, 0, r - varianz) And c.R <= If((r + varianz) > 255, 255, r + varianz) And c.G >= If((g - varianz) < 0, 0, g - varianz) And c.G <= If((g + varianz) > 255, 255, g + varianz) And c.B >= If((b - varianz) < 0, 0, b - varianz) And c.B <= If((b + varianz) > 255, 255, b + varianz) Then
+                    x = (i - y * bmpdata.Stride) \ 3
+                    lst.Add(New Point(x, y))
+                End If
 
-        Next
+            Next
         Next
 
         Return lst.ToArray
@@ -261,18 +261,18 @@ Public Class FastGraphics
         Dim c As Color
 
         For y As Integer = 0 To bmp1.Height - 1
-        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+            For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            ' The bounds are not clamped. A negative lower bound or an upper bound above 255 only
-            ' widens the match, since channel values are always 0..255.
-            If c.R >= cl.R - varianz And c.R <= cl.R + varianz And _
-                c.G >= cl.G - varianz And c.G <= cl.G + varianz And _
-                c.B >= cl.B - varianz And c.B <= cl.B + varianz Then
+                ' The bounds are not clamped. A negative lower bound or an upper bound above 255 only
+                ' widens the match, since channel values are always 0..255.
+                If c.R >= cl.R - varianz And c.R <= cl.R + varianz And _
+                    c.G >= cl.G - varianz And c.G <= cl.G + varianz And _
+                    c.B >= cl.B - varianz And c.B <= cl.B + varianz Then
 
-                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
-            End If
-        Next
+                    SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
+                End If
+            Next
         Next
     End Sub
 
@@ -281,18 +281,18 @@ Public Class FastGraphics
         Dim c As Color
 
         For y As Integer = 0 To bmp1.Height - 1
-        For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
-            c = Color.FromArgb(Marshal.ReadInt32(p, i))
+            For i As Integer = y * bmpdata.Stride To y * bmpdata.Stride + bmp1.Width * 3 - 1 Step 3
+                c = Color.FromArgb(Marshal.ReadInt32(p, i))
 
-            ' Byte minus Integer is computed as Integer, so r - varianz can go negative without an
-            ' exception.
-            If c.R >= r - varianz And c.R <= r + varianz And _
-                c.G >= g - varianz And c.G <= g + varianz And _
-                c.B >= b - varianz And c.B <= b + varianz Then
+                ' Byte minus Integer is computed as Integer, so r - varianz can go negative without an
+                ' exception.
+                If c.R >= r - varianz And c.R <= r + varianz And _
+                    c.G >= g - varianz And c.G <= g + varianz And _
+                    c.B >= b - varianz And c.B <= b + varianz Then
 
-                SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
-            End If
-        Next
+                    SetPixel((i - y * bmpdata.Stride) \ 3, y, newcolor)
+                End If
+            Next
         Next
     End Sub
 #End Region
